@@ -130,6 +130,8 @@ Public Class Form1
 
         regKey = Microsoft.Win32.Registry.CurrentUser
         Dim regBase As Microsoft.Win32.RegistryKey = regKey.CreateSubKey("software\XBeeDIYRemote")
+        Dim xbmy As Object = regBase.GetValue("ATMY")
+        Dim xbdl As Object = regBase.GetValue("ATDL")
         For Each sp As String In My.Computer.Ports.SerialPortNames
             ComLB.Items.Add(sp)
         Next
@@ -150,11 +152,9 @@ Public Class Form1
             Connect.Enabled = False
             Discover.Enabled = False
         End If
-        Dim xbmy As Object = regBase.GetValue("ATMY")
         If (xbmy <> Nothing) Then
             XBeeMy.Text = xbmy.ToString()
         End If
-        Dim xbdl As Object = regBase.GetValue("ATDL")
         If (xbdl <> Nothing) Then
             XBeeDL.Text = xbdl.ToString()
         End If
