@@ -722,7 +722,9 @@ Public Class Form1
     End Sub
 
     Public Sub DisplayRemoteValue(ByVal bVal As Byte)
-
+        ' Show the value as its decimal text, the way a remote string is shown
+        Dim txt() As Byte = System.Text.Encoding.ASCII.GetBytes(CStr(bVal))
+        DisplayRemoteString(txt, txt.Length)
     End Sub
 
     Private Sub CommThread_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles CommThread.DoWork

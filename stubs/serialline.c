@@ -35,10 +35,13 @@ int ioctl(int fd, unsigned long request, ...)
     return result;
 }
 
+/* Opening a real port takes a moment, and what arrives before it is open is lost. */
 static int flush_port(const char *path, int fd)
 {
-    if (fd >= 0 && strncmp(path, "/dev/tty", 8) == 0 && isatty(fd))
+    if (fd >= 0 && strncmp(path, "/dev/tty", 8) == 0 && isatty(fd)) {
+        usleep(50000);
         tcflush(fd, TCIFLUSH);
+    }
     return fd;
 }
 

@@ -20,6 +20,7 @@ Module XBeeStandIn
         port.Open()
         port.ReadTimeout = 200
         nodes = args.Skip(1).ToArray()
+        Console.WriteLine("XBee stand-in on {0}; nodes: {1}", args(0), String.Join(" ", nodes))
         Dim robot As New Threading.Thread(AddressOf SendTypedBytes)
         robot.IsBackground = True
         robot.Start()
@@ -33,6 +34,7 @@ Module XBeeStandIn
             Dim n As Integer
             Try
                 n = port.Read(buffer, 0, buffer.Length)
+                If n = 0 Then Exit Do ' the cable is gone
             Catch ex As TimeoutException
                 n = 0
             End Try

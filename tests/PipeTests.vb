@@ -1,0 +1,92 @@
+Imports System.Reflection
+Imports XBEE_PC_DIY_Remote
+
+' J6-J9: Connect, the robot's side on the cable and the vision program on the pipe.
+Public Class PipeTests
+
+    Private Shared Sub Mouse(ByVal button As Button, ByVal handler As String)
+        GetType(Control).GetMethod(handler, BindingFlags.NonPublic Or BindingFlags.Instance).
+            Invoke(button, {New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0)})
+    End Sub
+
+    Private Shared Function Occurrences(ByVal text As String, ByVal part As String) As Integer
+        Return (text.Length - text.Replace(part, "").Length) \ part.Length
+    End Function
+
+    <Fact>
+    Public Sub ConnectRunsUntilTheVisionProgramLeaves()
+        Using robot As New Robot(), f As Form1 = OpenForm()
+            WithVision(f, Sub(pipe)
+                              Assert.Equal("Pipe&Com active", f.Connect.Text)
+                              Assert.True(Until(Function() Lcd(f).Contains("*** VBPipe active ***")))
+                          End Sub)
+            Assert.Equal({"*** VBPipe work started ***", "*** Com active ***", "*** VBPipe waiting ***", "*** VBPipe active ***",
+                          "*** Com disconnected ***", "*** VBPipe closed ***"}, Lcd(f))
+            Assert.Equal("Connect", f.Connect.Text)
+            Assert.True(Until(Function() robot.Heard.EndsWith("02 00 00 00")), robot.Heard)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DataRequestsAreAnsweredWithTheControlsAndChangesAnnouncedOnce()
+        Using robot As New Robot(), f As Form1 = OpenForm()
+            WithVision(f, Sub(pipe)
+                              robot.Send("81 01 01 00")
+                              Mouse(f.B0, "OnMouseDown")
+                              Mouse(f.B0, "OnMouseUp")
+                              Mouse(f.B1, "OnMouseDown")
+                              f.LJoyUD.Value = 40
+                              f.LJoyCenter.PerformClick()
+                              f.LJoyLR.Value = 200
+                              f.RSlider.Value = 60
+                              Frame(pipe)
+                              Frame(pipe)
+                              robot.Send("80 07 07 00")
+                              Frame(pipe)
+                              Assert.True(Until(Function() robot.Heard.Contains("03 97 07 0A 02 00 80 80 C8 80 3C 00 80 80")), robot.Heard)
+                          End Sub)
+            Dim beforeRequest As String = robot.Heard.Substring(0, robot.Heard.IndexOf("03 97 07 0A"))
+            Assert.True(1 = Occurrences(beforeRequest, "04 00 00 00"), robot.Heard)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WithoutARequestForTwoSecondsTheRobotIsToldThePcIsReady()
+        Using robot As New Robot(), f As Form1 = OpenForm()
+            WithVision(f, Sub(pipe)
+                              Threading.Thread.Sleep(2100)
+                              Frame(pipe)
+                              Assert.True(Until(Function() robot.Heard.Contains("01 48 00 02 12 34")), robot.Heard)
+                          End Sub)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RobotStringsWithTheRightChecksumAndValuesAreShown()
+        Using robot As New Robot(), f As Form1 = OpenForm()
+            WithVision(f, Sub(pipe)
+                              robot.Send("83 F9 00 05 48 65 6C 6C 6F 83 00 00 02 41 42 83 2A 2A 00")
+                              Frame(pipe)
+                              Assert.True(Until(Function() Lcd(f).Contains("42")))
+                          End Sub)
+            Assert.Contains("Hello", Lcd(f))
+            Assert.DoesNotContain("AB", Lcd(f))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FaceCoordinatesDriveTheRightJoystickAndEachFrameIsAnswered()
+        Using robot As New Robot(), f As Form1 = OpenForm()
+            WithVision(f, Sub(pipe)
+                              Dim first As Dictionary(Of String, Byte()) = Frame(pipe, "8", "18")
+                              Assert.True(Until(Function() f.CogX.Text = "160" And f.CogY.Text = "96"))
+                              robot.Send("80 02 02 00")
+                              Dim second As Dictionary(Of String, Byte()) = Frame(pipe)
+                              Assert.Equal(Enumerable.Repeat(New Byte() {30, 20, 10}, 32 * 24).SelectMany(Function(p) p), first("image"))
+                              Assert.Equal("1", Text.Encoding.ASCII.GetString(first("count")))
+                              Assert.Equal("2", Text.Encoding.ASCII.GetString(second("count")))
+                              Assert.True(Until(Function() robot.Heard.Contains("03 0C 02 0A 00 00 A0 60 80 80 00 00 80 80")), robot.Heard)
+                          End Sub)
+        End Using
+    End Sub
+End Class
