@@ -64,21 +64,27 @@ Public Module VisionStandIn
         While length IsNot Nothing AndAlso BitConverter.ToInt32(length, 0) > 0
             Dim name As Byte() = Receive(pipe, BitConverter.ToInt32(length, 0))
             length = Receive(pipe, 4)
-            If name Is Nothing Or length Is Nothing Then Exit While
-            answer(Text.Encoding.ASCII.GetString(name)) = Receive(pipe, BitConverter.ToInt32(length, 0))
+            Dim data As Byte() = If(name Is Nothing Or length Is Nothing, Nothing, Receive(pipe, BitConverter.ToInt32(length, 0)))
+            If data Is Nothing Then Exit While
+            answer(Text.Encoding.ASCII.GetString(name)) = data
             length = Receive(pipe, 4)
         End While
         Return answer
     End Function
 
+    ' Reads count bytes; Nothing once the program has closed the pipe.
     Private Function Receive(ByVal pipe As Socket, ByVal count As Integer) As Byte()
         Dim data(count - 1) As Byte
         Dim got As Integer = 0
-        While got < count
-            Dim n As Integer = pipe.Receive(data, got, count - got, SocketFlags.None)
-            If n = 0 Then Return Nothing
-            got += n
-        End While
+        Try
+            While got < count
+                Dim n As Integer = pipe.Receive(data, got, count - got, SocketFlags.None)
+                If n = 0 Then Return Nothing
+                got += n
+            End While
+        Catch ex As SocketException
+            Return Nothing
+        End Try
         Return data
     End Function
 End Module
