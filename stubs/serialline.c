@@ -45,35 +45,18 @@ static int flush_port(const char *path, int fd)
     return fd;
 }
 
-static mode_t open_mode(int flags, va_list ap)
-{
-    return (flags & (O_CREAT | O_TMPFILE)) ? va_arg(ap, mode_t) : 0;
-}
-
 int open(const char *path, int flags, ...)
 {
     static int (*real_open)(const char *, int, mode_t);
-    va_list ap;
-    mode_t mode;
+    mode_t mode = 0;
 
-    va_start(ap, flags);
-    mode = open_mode(flags, ap);
-    va_end(ap);
+    if (flags & (O_CREAT | O_TMPFILE)) {
+        va_list ap;
+        va_start(ap, flags);
+        mode = va_arg(ap, mode_t);
+        va_end(ap);
+    }
     if (!real_open)
         real_open = (int (*)(const char *, int, mode_t))dlsym(RTLD_NEXT, "open");
     return flush_port(path, real_open(path, flags, mode));
-}
-
-int open64(const char *path, int flags, ...)
-{
-    static int (*real_open64)(const char *, int, mode_t);
-    va_list ap;
-    mode_t mode;
-
-    va_start(ap, flags);
-    mode = open_mode(flags, ap);
-    va_end(ap);
-    if (!real_open64)
-        real_open64 = (int (*)(const char *, int, mode_t))dlsym(RTLD_NEXT, "open64");
-    return flush_port(path, real_open64(path, flags, mode));
 }
