@@ -5,7 +5,7 @@ cd "$(dirname "${BASH_SOURCE[0]}")/.."
 mkdir -p stubs/lib
 gcc -shared -fPIC -O2 -o stubs/lib/libserialline.so stubs/serialline.c -ldl
 gcc -shared -fPIC -O2 -o stubs/lib/libkernel32.so stubs/kernel32.c
-cp stubs/lib/libkernel32.so stubs/lib/libadvapi32.so
+ln -sf libkernel32.so stubs/lib/libadvapi32.so
 dotnet build tests -nologo -v q
 trap 'kill $(jobs -p) 2>/dev/null' EXIT
 socat pty,raw,echo=0,link=/dev/ttyS99 pty,raw,echo=0,link=/tmp/xbee &
