@@ -1103,6 +1103,13 @@ Public Class Form1
         ReadInteger = intData(0) Or (intData(1) * 256) Or (intData(2) * 65536) Or (intData(3) * 16777216)
     End Function
 
+    ' A pipe can't seek, so data that is skipped is read and dropped.
+    Private Sub SkipPipeData(ByVal hPipe As Long, ByVal count As Integer)
+        Dim skipped(count) As Byte
+        Dim bytesRead As Integer
+        ReadFile(hPipe, skipped(0), count, bytesRead, Nothing)
+    End Sub
+
     Private Sub ReturnError(ByVal hPipe As Long, ByRef txt As String)
         Dim lpNumberOfBytesWritten As Long
         ' For this, we will return the string "error" first and then the string itself
@@ -1203,18 +1210,25 @@ Public Class Form1
 
             If (imageWidth = 0) Or (imageHeight = 0) Then
                 ReturnError(hPipe, "Error - missing image dimensions before image data!")
-                End
+                If (dataLen > DATA_BUFFER) Then SkipPipeData(hPipe, dataLen)
+                Return
             End If
 
             If dataLen <> CLng(imageWidth) * imageHeight * 3 Then
                 ReturnError(hPipe, "Error - length of data and dimensions of image" & vbCrLf &
                             "           disagree! (width:" & imageWidth & " height:" & imageHeight & " len:" & dataLen & ")" & vbCrLf)
-                End
+                If (dataLen > DATA_BUFFER) Then SkipPipeData(hPipe, dataLen)
+                Return
             End If
 
             ReDim imagePixels(dataLen)
             readLen = 0
-            ReadFile(hPipe, imagePixels(0), dataLen, readLen, Nothing)
+            If (dataLen > DATA_BUFFER) Then
+                ReadFile(hPipe, imagePixels(0), dataLen, readLen, Nothing)
+            Else
+                ' A small image is in the buffer already
+                Array.Copy(data, imagePixels, dataLen)
+            End If
         ElseIf (nameStr = "COG_X") Then
             Dim v1 As Byte
             Dim sVal As String
@@ -1249,7 +1263,7 @@ Public Class Form1
 
             If (dataLen > DATA_BUFFER) Then
                 ' The data does not fit in our buffer, so skip it in the pipe.
-                SetFilePointer(hPipe, dataLen, 0, FILE_CURRENT)
+                SkipPipeData(hPipe, dataLen)
             Else
                 Dim str As String
                 str = System.Text.Encoding.ASCII.GetString(data)
@@ -1290,7 +1304,7 @@ Public Class Form1
         Running = True
         pSD = GlobalAlloc(GPTR, SECURITY_DESCRIPTOR_MIN_LENGTH)
         result = InitializeSecurityDescriptor(pSD, SECURITY_DESCRIPTOR_REVISION)
-        result = SetSecurityDescriptorDacl(pSD, True, 0, False)
+        result = SetSecurityDescriptorDacl(pSD, False, 0, False)
         sa.nLength = Len(sa)
         sa.lpSecurityDescriptor = pSD
         sa.bInheritHandle = True
@@ -1353,8 +1367,7 @@ Public Class Form1
                                 ReDim varName(MAX_VARNAME_SIZE - 1)
                                 ReadFile(hPipe, varName(0), MAX_VARNAME_SIZE - 1,
                                          bytesRead, Nothing)
-                                SetFilePointer(hPipe, dataLen - (MAX_VARNAME_SIZE - 1), 0,
-                                               FILE_CURRENT)
+                                SkipPipeData(hPipe, dataLen - (MAX_VARNAME_SIZE - 1))
                             End If
 
                             '' read variable length
@@ -1364,7 +1377,7 @@ Public Class Form1
                             End If
 
                             '' read variable data
-                            If (dataLen < DATA_BUFFER) Then
+                            If (dataLen <= DATA_BUFFER) Then
                                 bytesRead = dataLen
                                 ReadFile(hPipe, buffer(0), dataLen, bytesRead, Nothing)
                             End If
@@ -1382,7 +1395,7 @@ Public Class Form1
                         Process()
                         ReturnBytesVariable(hPipe, "image", imagePixels, CLng(imageWidth) * imageHeight * 3)
                         ReturnIntVariable(hPipe, "count", imageCount)
-                        WriteFile(hPipe, System.Text.Encoding.ASCII.GetBytes(""), 4, bytesWritten, Nothing)
+                        WriteFile(hPipe, intToByte(0), 4, bytesWritten, Nothing)
                         FlushFileBuffers(hPipe)
                         If (bytesWritten <= 0) Then
                             Exit While
@@ -1454,6 +1467,9 @@ Public Class Form1
     Private Sub VBPipe_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles VBPipe.RunWorkerCompleted
 
         If e.Error IsNot Nothing Then
+            ' The worker did not get to release the pipe
+            CloseHandle(hPipe)
+            GlobalFree(pSD)
             MessageBox.Show(e.Error.Message)
         ElseIf e.Cancelled = True Then
             LCDLB.Items.Add("VBPipe Canceled")

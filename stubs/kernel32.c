@@ -1,17 +1,19 @@
 /* Stand-in for the Windows kernel32 and advapi32 members that Form1 declares and calls,
- * built as libkernel32.so and libadvapi32.so so that Mono finds Lib "kernel32" and
- * Lib "advapi32.dll". The named pipe \\.\pipe\NAME is a Unix socket NAME in the folder that
- * NAMED_PIPE_DIR names (by default TMPDIR, else /tmp). Form1 keeps handles and pointers in
- * 32-bit Integers, so every handle given out is a small number into the table below. */
+ * built as libkernel32.so, with libadvapi32.so a link to it, so that Mono finds Lib "kernel32"
+ * and Lib "advapi32.dll" in one library with one handle table. The named pipe \\.\pipe\NAME is
+ * a Unix socket NAME in the folder that NAMED_PIPE_DIR names (by default TMPDIR, else /tmp).
+ * Form1 keeps handles and pointers in 32-bit Integers, so every handle given out is a small
+ * number into the table below. As on Windows, a pipe made with a null DACL is open to everyone
+ * (mode 0666); else it gets its creator's default access (0600). */
 #include <errno.h>
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
 #include <sys/socket.h>
+#include <sys/stat.h>
 #include <sys/un.h>
 #include <unistd.h>
 
-#define FILE_CURRENT 1
 #define MAX_HANDLES 64
 
 enum kind { FREE, MEMORY, EVENT, PIPE };
@@ -19,9 +21,14 @@ enum kind { FREE, MEMORY, EVENT, PIPE };
 static struct handle {
     enum kind kind;
     void *memory;
+    int dacl_present, dacl;
     int listener, client;
     char path[sizeof(((struct sockaddr_un *)0)->sun_path)];
 } handles[MAX_HANDLES];
+
+struct security_attributes {
+    int length, descriptor, inherit;
+};
 
 static int new_handle(enum kind kind)
 {
@@ -68,8 +75,11 @@ int InitializeSecurityDescriptor(int descriptor, int revision)
 
 int SetSecurityDescriptorDacl(int descriptor, int present, int dacl, int defaulted)
 {
-    (void)present, (void)dacl, (void)defaulted;
-    return get(descriptor, MEMORY) != NULL;
+    struct handle *m = get(descriptor, MEMORY);
+    (void)defaulted;
+    if (m)
+        m->dacl_present = present, m->dacl = dacl;
+    return m != NULL;
 }
 
 int CreateEventA(int attributes, int manual_reset, int initial_state, const char *name)
@@ -79,13 +89,14 @@ int CreateEventA(int attributes, int manual_reset, int initial_state, const char
 }
 
 int CreateNamedPipeA(const char *name, int open_mode, int pipe_mode, int max_instances,
-                     int out_size, int in_size, int timeout, void *security)
+                     int out_size, int in_size, int timeout, struct security_attributes *security)
 {
     struct sockaddr_un address = { .sun_family = AF_UNIX };
+    struct handle *descriptor = security ? get(security->descriptor, MEMORY) : NULL;
     const char *dir = getenv("NAMED_PIPE_DIR"), *base = strrchr(name, '\\');
     int h = new_handle(PIPE);
     (void)open_mode, (void)pipe_mode, (void)max_instances, (void)out_size, (void)in_size;
-    (void)timeout, (void)security;
+    (void)timeout;
     if (!dir)
         dir = getenv("TMPDIR");
     snprintf(address.sun_path, sizeof address.sun_path, "%s/%s", dir ? dir : "/tmp",
@@ -97,6 +108,8 @@ int CreateNamedPipeA(const char *name, int open_mode, int pipe_mode, int max_ins
     handles[h].listener = socket(AF_UNIX, SOCK_STREAM, 0);
     if (handles[h].listener < 0 ||
         bind(handles[h].listener, (struct sockaddr *)&address, sizeof address) < 0 ||
+        chmod(address.sun_path,
+              descriptor && descriptor->dacl_present && !descriptor->dacl ? 0666 : 0600) < 0 ||
         listen(handles[h].listener, 1) < 0) {
         if (handles[h].listener >= 0)
             close(handles[h].listener);
@@ -129,16 +142,12 @@ int DisconnectNamedPipe(int h)
     return 1;
 }
 
-/* Reads n bytes from the client into buffer (or skips them where buffer is NULL). */
+/* Reads n bytes from the client into buffer. */
 static int receive(struct handle *p, unsigned char *buffer, int n)
 {
-    unsigned char scratch[4096];
     int got = 0;
     while (p && p->client >= 0 && got < n) {
-        int want = n - got;
-        if (!buffer && want > (int)sizeof scratch)
-            want = sizeof scratch;
-        ssize_t r = recv(p->client, buffer ? buffer + got : scratch, want, 0);
+        ssize_t r = recv(p->client, buffer + got, n - got, 0);
         if (r < 0 && errno == EINTR)
             continue;
         if (r <= 0)
@@ -174,14 +183,6 @@ int WriteFile(int h, const unsigned char *buffer, int n, int *written, void *ove
 int FlushFileBuffers(int h)
 {
     return get(h, PIPE) != NULL;
-}
-
-int SetFilePointer(int h, int distance, int distance_high, int method)
-{
-    (void)distance_high;
-    if (method != FILE_CURRENT || !get(h, PIPE))
-        return -1;
-    return receive(get(h, PIPE), NULL, distance);
 }
 
 int CloseHandle(int h)

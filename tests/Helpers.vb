@@ -85,9 +85,11 @@ Friend Module Helpers
         Assert.True(Until(Function() f.Connect.Enabled))
     End Sub
 
-    ' Sends one frame of a 32x24 image with the face at (cogX, cogY) and returns the answer.
-    Public Function Frame(ByVal pipe As Socket, Optional ByVal cogX As String = "16", Optional ByVal cogY As String = "12") As Dictionary(Of String, Byte())
-        VisionStandIn.SendFrame(pipe, 32, 24, cogX, cogY, True)
+    ' Sends one frame of a width x height image (32x24 unless given) with the face at (cogX, cogY)
+    ' and returns the answer.
+    Public Function Frame(ByVal pipe As Socket, Optional ByVal cogX As String = "16", Optional ByVal cogY As String = "12",
+                          Optional ByVal width As Integer = 32, Optional ByVal height As Integer = 24, Optional ByVal withDimensions As Boolean = True) As Dictionary(Of String, Byte())
+        VisionStandIn.SendFrame(pipe, width, height, cogX, cogY, withDimensions)
         Dim answer As Tasks.Task(Of Dictionary(Of String, Byte())) = Tasks.Task.Run(Function() VisionStandIn.ReadAnswer(pipe))
         Assert.True(Until(Function() answer.IsCompleted), "no answer to the frame")
         Return answer.Result

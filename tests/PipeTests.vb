@@ -1,4 +1,5 @@
 Imports System.Reflection
+Imports Mono.Unix
 Imports XBEE_PC_DIY_Remote
 
 ' J6-J9: Connect, the robot's side on the cable and the vision program on the pipe.
@@ -19,6 +20,9 @@ Public Class PipeTests
             WithVision(f, Sub(pipe)
                               Assert.Equal("Pipe&Com active", f.Connect.Text)
                               Assert.True(Until(Function() Lcd(f).Contains("*** VBPipe active ***")))
+                              ' The pipe has the default access, its creator's, not a null DACL's (everyone's).
+                              Assert.Equal(FileAccessPermissions.UserRead Or FileAccessPermissions.UserWrite,
+                                           New UnixFileInfo(VisionStandIn.PipePath()).FileAccessPermissions)
                           End Sub)
             Assert.Equal({"*** VBPipe work started ***", "*** Com active ***", "*** VBPipe waiting ***", "*** VBPipe active ***",
                           "*** Com disconnected ***", "*** VBPipe closed ***"}, Lcd(f))
@@ -71,6 +75,31 @@ Public Class PipeTests
                           End Sub)
             Assert.Contains("Hello", Lcd(f))
             Assert.DoesNotContain("AB", Lcd(f))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub VariablesTooLongForTheProgramAreReadPast()
+        Using robot As New Robot(), f As Form1 = OpenForm()
+            WithVision(f, Sub(pipe)
+                              VisionStandIn.SendVariable(pipe, "note", Text.Encoding.ASCII.GetBytes(New String("x"c, 2000)))
+                              VisionStandIn.SendVariable(pipe, New String("n"c, 100), {1})
+                              Assert.Equal("1", Text.Encoding.ASCII.GetString(Frame(pipe)("count")))
+                          End Sub)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ImagesThatDisagreeWithTheirDimensionsAreAnsweredWithAnErrorAndSmallImagesAreServed()
+        Using robot As New Robot(), f As Form1 = OpenForm()
+            WithVision(f, Sub(pipe)
+                              Assert.Contains("error", Frame(pipe, withDimensions:=False).Keys)
+                              Assert.Equal("2", Text.Encoding.ASCII.GetString(Frame(pipe)("count")))
+                              Assert.Contains("error", Frame(pipe, width:=16, height:=16, withDimensions:=False).Keys)
+                              Dim small As Dictionary(Of String, Byte()) = Frame(pipe, width:=16, height:=16)
+                              Assert.Equal(Enumerable.Repeat(New Byte() {30, 20, 10}, 16 * 16).SelectMany(Function(p) p), small("image"))
+                              Assert.Equal("4", Text.Encoding.ASCII.GetString(small("count")))
+                          End Sub)
         End Using
     End Sub
 

@@ -28,10 +28,14 @@ Public Module VisionStandIn
         End Using
     End Sub
 
-    Public Function Connect() As Socket
+    Public Function PipePath() As String
         Dim folder As String = If(Environment.GetEnvironmentVariable("NAMED_PIPE_DIR"), If(Environment.GetEnvironmentVariable("TMPDIR"), "/tmp"))
+        Return IO.Path.Combine(folder, "rrpipe")
+    End Function
+
+    Public Function Connect() As Socket
         Dim pipe As New Socket(AddressFamily.Unix, SocketType.Stream, ProtocolType.Unspecified)
-        pipe.Connect(New UnixEndPoint(IO.Path.Combine(folder, "rrpipe")))
+        pipe.Connect(New UnixEndPoint(PipePath()))
         Return pipe
     End Function
 
