@@ -1297,7 +1297,7 @@ Public Class Form1
         VBPipe.WorkerReportsProgress = True
         VBPipe.ReportProgress(0)
         VBPipe.WorkerSupportsCancellation = True
-        Dim bytesRead As Integer, dwPipeMode As Integer
+        Dim bytesRead As Integer, dwOpenMode As Integer
         Dim hEvent As Long
         Dim result As Integer, buffer(1024) As Byte
 
@@ -1319,9 +1319,8 @@ Public Class Form1
 
         '' open a named pipe. This pipe is used by Processing for
         '' VideoGrabber classes to grab the current video image
-        dwPipeMode = PIPE_ACCESS_DUPLEX Or FILE_FLAG_WRITE_THROUGH
-        Dim length2 As Integer = 6
-        hPipe = CreateNamedPipe(szPipeName, dwPipeMode, length2, 10, 10000, 2000, 10000, sa)
+        dwOpenMode = PIPE_ACCESS_DUPLEX Or FILE_FLAG_WRITE_THROUGH
+        hPipe = CreateNamedPipe(szPipeName, dwOpenMode, PIPE_TYPE_MESSAGE Or PIPE_READMODE_MESSAGE Or PIPE_WAIT, 10, 10000, 2000, 10000, sa)
 
         XBSW.Start()
 
