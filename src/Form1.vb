@@ -587,7 +587,7 @@ Public Class Form1
                 Loop
 
                 ' If the packet starts with &h80 &hNN &hNN &h00, then it is a request to send
-                If ((DataFromXbee(0) = &H80) And (DataFromXbee(1) = DataFromXbee(2)) And (DataFromXbee(3) = 0)) Then
+                If ((DataFromXbee(0) = XBEE_RECV_REQ_DATA) And (DataFromXbee(1) = DataFromXbee(2)) And (DataFromXbee(3) = 0)) Then
 
                     mut.WaitOne()
 
@@ -1299,7 +1299,7 @@ Public Class Form1
         VBPipe.WorkerSupportsCancellation = True
         Dim bytesRead As Integer, dwOpenMode As Integer
         Dim hEvent As Long
-        Dim result As Integer, buffer(1024) As Byte
+        Dim result As Integer, buffer(DATA_BUFFER) As Byte
 
         Running = True
         pSD = GlobalAlloc(GPTR, SECURITY_DESCRIPTOR_MIN_LENGTH)
