@@ -989,8 +989,7 @@ Public Class Form1
                 XBeeCom.Handshake = IO.Ports.Handshake.None
                 Threading.Thread.Sleep(2000)
                 XBeeCom.NewLine = vbCr
-                sln = "+++"
-                XBeeCom.Write(sln)
+                XBeeCom.Write("+++")
                 XBeeCom.BaseStream.Flush()
                 Threading.Thread.Sleep(2000)
                 XBeeCom.Write("atni PC DIY Remote" & vbCr) ' Setup node ID
@@ -1312,7 +1311,6 @@ Public Class Form1
         Dim dataLen As Integer
         Dim varName As Byte()
         Dim bytesWritten As Integer
-        Dim pState As Object
 
         hEvent = CreateEvent(0&, 0&, 0&, 0&)
         hEvents.hEvent = hEvent
@@ -1400,8 +1398,6 @@ Public Class Form1
                             Exit While
                         End If
                     End While
-
-                    pState = (-1)
 
                     WriteFile(hPipe, intToByte(dataLen), 4, bytesWritten, Nothing)
                     FlushFileBuffers(hPipe)
