@@ -1229,7 +1229,7 @@ Public Class Form1
                 Array.Copy(data, imagePixels, dataLen)
             End If
         ElseIf (nameStr = "COG_X") Then
-            Dim v1 As Byte
+            Dim scaled As Byte
             Dim sVal As String
 
             ' We now are processing variable to signal the X coordinate of the face
@@ -1237,13 +1237,13 @@ Public Class Form1
             sVal = sVal.Substring(0, Math.Min(dataLen, sVal.Length))
 
             If (imageWidth > 0) Then
-                v1 = Val(sVal) * 255 / imageWidth
+                scaled = Val(sVal) * 255 / imageWidth
             End If
-            DataPacket(PKT_RJOYLR) = 128 - (v1 - 128) / 2
+            DataPacket(PKT_RJOYLR) = 128 - (scaled - 128) / 2
             fDataHasChanged = True
-            Debug.Print(CStr(v1))
+            Debug.Print(CStr(scaled))
         ElseIf (nameStr = "COG_Y") Then
-            Dim v1 As Byte
+            Dim scaled As Byte
             Dim sVal As String
 
             ' We now are processing variable to signal the Y coordinate of the face
@@ -1251,11 +1251,11 @@ Public Class Form1
             sVal = sVal.Substring(0, Math.Min(dataLen, sVal.Length))
 
             If (imageHeight > 0) Then
-                v1 = Val(sVal) * 255 / imageHeight
+                scaled = Val(sVal) * 255 / imageHeight
             End If
-            DataPacket(PKT_RJOYUD) = 128 - (v1 - 128) / 2
+            DataPacket(PKT_RJOYUD) = 128 - (scaled - 128) / 2
             fDataHasChanged = True
-            Debug.Print(CStr(v1))
+            Debug.Print(CStr(scaled))
 
         Else
             ' Any other variable is stored by name
@@ -1292,7 +1292,7 @@ Public Class Form1
 
     Private Sub VBPipe_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles VBPipe.DoWork
 
-        Dim hEvents As OVERLAPPED
+        Dim pipeOverlapped As OVERLAPPED
         VBPipe.WorkerReportsProgress = True
         VBPipe.ReportProgress(0)
         VBPipe.WorkerSupportsCancellation = True
@@ -1313,7 +1313,7 @@ Public Class Form1
         Dim bytesWritten As Integer
 
         hEvent = CreateEvent(0&, 0&, 0&, 0&)
-        hEvents.hEvent = hEvent
+        pipeOverlapped.hEvent = hEvent
 
         '' open a named pipe. This pipe is used by Processing for
         '' VideoGrabber classes to grab the current video image
