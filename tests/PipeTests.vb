@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports Mono.Unix
 Imports XBEE_PC_DIY_Remote
 
-' J6-J9: Connect, the robot's side on the cable and the vision program on the pipe.
+' Connect, the robot's side on the cable and the vision program on the pipe.
 Public Class PipeTests
 
     Private Shared Sub Mouse(ByVal button As Button, ByVal handler As String)

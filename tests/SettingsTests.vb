@@ -1,7 +1,7 @@
 Imports Microsoft.Win32
 Imports XBEE_PC_DIY_Remote
 
-' J1-J3: the window, its port list and the settings kept under HKCU\software\XBeeDIYRemote.
+' The window, its port list and the settings kept under HKCU\software\XBeeDIYRemote.
 Public Class SettingsTests
 
     Private Shared Function Saved(name As String) As Object

@@ -1,6 +1,6 @@
 Imports XBEE_PC_DIY_Remote
 
-' J4 and J5: Discover DLs and Test SSC against the XBee stand-in on the cable.
+' Discover DLs and Test SSC against the XBee stand-in on the cable.
 Public Class XBeeTests
 
     <Fact>
